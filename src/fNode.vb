@@ -216,7 +216,7 @@ Public Class fNode
                     Dim BaseType As String = RetrieveValue("EventTypes", "EventType", "BaseType", EventType)
                     Dim IDAlertType As Double = RetrieveValue("AlertType", "AlertType", "IDAlertType", BaseType)
                     If IDAlertType = 0 Then IDAlertType = -1
-                    ExecuteCommand("Update Staging SET IDAlertType = " & IDAlertType & " WHERE name = '" & CleanString(BaseType, False, False, False) & "' AND IDAlertType = 0")
+                    ExecuteCommand("Update Staging SET IDAlertType = " & IDAlertType & " WHERE name = '" & CleanString(EventType, False, False, False) & "' AND IDAlertType = 0")
 
                     rAlarms.MoveNext()
 
@@ -367,7 +367,7 @@ Public Class fNode
                         Dim BaseType As String = RetrieveValue("EventTypes", "EventType", "BaseType", EventType)
                         Dim IDAlertType As Double = RetrieveValue("AlertType", "AlertType", "IDAlertType", BaseType)
                         If IDAlertType = 0 Then IDAlertType = -1
-                        ExecuteCommand("Update Staging SET IDAlertType = " & IDAlertType & " WHERE name = '" & CleanString(BaseType, False, False, False) & "' AND IDAlertType = 0")
+                        ExecuteCommand("Update Staging SET IDAlertType = " & IDAlertType & " WHERE name = '" & CleanString(EventType, False, False, False) & "' AND IDAlertType = 0")
 
                         rAlarms.MoveNext()
 

@@ -30,11 +30,11 @@ CREATE TABLE Staging (
   [Category name] nvarchar(255),
   [Event alarm priority] nvarchar(255),
   [Event alarm assigned] nvarchar(255),
-  IDAsset int,
-  IDTag int,
-  IDAlertType int,
-  Processing bit,
-  Processed bit);
+  IDAsset int DEFAULT 0,
+  IDTag int DEFAULT 0,
+  IDAlertType int DEFAULT 0,
+  Processing bit DEFAULT 1,
+  Processed bit DEFAULT 0);
 
 CREATE TABLE StagingExtended (
   Id nvarchar(255),
@@ -98,16 +98,16 @@ CREATE TABLE StagingArchive (
   [Category name] nvarchar(255),
   [Event alarm priority] nvarchar(255),
   [Event alarm assigned] nvarchar(255),
-  IDAsset int,
-  IDTag int,
-  IDAlertType int,
-  Processing bit,
-  Processed bit);
+  IDAsset int DEFAULT 0,
+  IDTag int DEFAULT 0,
+  IDAlertType int DEFAULT 0,
+  Processing bit DEFAULT 1,
+  Processed bit DEFAULT 0);
 
 CREATE TABLE Timing (LastBatch datetime, LastData datetime);
 INSERT INTO Timing (LastBatch, LastData) VALUES (NULL, NULL);
 
-CREATE TABLE Sites (IDSite integer IDENTITY(1,1) PRIMARY KEY, Site nvarchar(255), [Site id] float);
+CREATE TABLE Sites (IDSite integer IDENTITY(1,1) PRIMARY KEY, Site nvarchar(255), [Site id] float DEFAULT 0);
 CREATE TABLE Assets (IDAsset integer IDENTITY(1,1) PRIMARY KEY, Serial nvarchar(255), [Device id] nvarchar(255));
 CREATE TABLE StagingAssets (Serial nvarchar(255), DeviceID nvarchar(255));
 CREATE TABLE SiteTags (IDTag integer IDENTITY(1,1) PRIMARY KEY, ID nvarchar(255), [Tag system id] nvarchar(255));

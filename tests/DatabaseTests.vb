@@ -1,3 +1,4 @@
+Imports System.Data.SqlClient
 Imports WelleRia.My
 
 Public Class DatabaseTests
@@ -7,6 +8,23 @@ Public Class DatabaseTests
 
     Public Sub New()
         MySettings.Default("ConnectionString") = Server
+    End Sub
+
+    'Runs SQL on the stand-in over SqlClient, its values as parameters @p0, @p1, ...
+    Friend Shared Function Sql(text As String, ParamArray values() As Object) As Object
+        Using c As New SqlConnection(Server.Replace("Provider=SQLOLEDB.1;", "")), cmd As New SqlCommand(text, c)
+            c.Open()
+            For i As Integer = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    Friend Shared Sub EmptyTables()
+        Sql("DELETE FROM Staging; DELETE FROM StagingExtended; DELETE FROM StagingArchive; DELETE FROM Sites; DELETE FROM Assets; DELETE FROM StagingAssets;
+             DELETE FROM SiteTags; DELETE FROM StagingTags; DELETE FROM EventTypes; DELETE FROM AlertType; DELETE FROM Scans; DELETE FROM Alerts;
+             UPDATE Timing SET LastBatch = NULL, LastData = NULL")
     End Sub
 
     <Fact>
