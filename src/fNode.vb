@@ -597,7 +597,7 @@ Insert Into RouteScheduling(DayName, Start, IDAsset, IDRoute) Values ('SUN', '05
             If Dir.Count > 0 Then
 
                 Dim conn As SqlClient.SqlConnection
-                conn = New SqlClient.SqlConnection("Data Source=sqlserver.example\NEXUS;Initial Catalog=ActiveCloud;Password=<password>;Persist Security Info=True;User ID=sa;")
+                conn = New SqlClient.SqlConnection(My.Settings.SqlConnectionString)
                 conn.Open()
 
                 For Each Path As String In Dir
@@ -750,7 +750,7 @@ Insert Into RouteScheduling(DayName, Start, IDAsset, IDRoute) Values ('SUN', '05
             If Dir.Count > 0 Then
 
                 Dim conn As SqlClient.SqlConnection
-                conn = New SqlClient.SqlConnection("Data Source=sqlserver.example\NEXUS;Initial Catalog=ActiveCloud;Password=<password>;Persist Security Info=True;User ID=sa;")
+                conn = New SqlClient.SqlConnection(My.Settings.SqlConnectionString)
                 conn.Open()
 
                 For Each Path As String In Dir

@@ -13,6 +13,13 @@ Namespace My
         End Property
 
         <Global.System.Configuration.ApplicationScopedSetting()>
+        Public ReadOnly Property SqlConnectionString() As String
+            Get
+                Return CType(Me("SqlConnectionString"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSetting()>
         Public ReadOnly Property DataFolder() As String
             Get
                 Return CType(Me("DataFolder"), String)
