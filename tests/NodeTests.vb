@@ -2,6 +2,9 @@
 
 Public Class NodeTests
 
+    'The node that all tests run, as the program runs one: a form's cycle timer runs on after it closes
+    Friend Shared ReadOnly Node As New fNode
+
     'Runs the message loop, as the program does, until the condition holds or the time is up
     Friend Shared Function Pump(condition As Func(Of Boolean), Optional seconds As Integer = 10) As Boolean
         Dim until As Date = Now.AddSeconds(seconds)
@@ -14,21 +17,17 @@ Public Class NodeTests
 
     <Fact>
     Public Sub StartShowsTheNodeTitledAndMinimised()
-        Using f As New fNode
-            f.Show()
-            Assert.Equal("ActiveTrack|Data engine", f.Text)
-            Assert.True(Pump(Function() f.WindowState = FormWindowState.Minimized))
-        End Using
+        Node.Show()
+        Assert.Equal("ActiveTrack|Data engine", Node.Text)
+        Assert.True(Pump(Function() Node.WindowState = FormWindowState.Minimized))
     End Sub
 
     <Fact>
     Public Sub FeedbackPutsTheStampedMessageOnTop()
-        Using f As New fNode
-            f.Feedback("first")
-            f.Feedback("second")
-            Assert.Equal(2, f.lstFeedback.Items.Count)
-            Assert.Matches("^\d\d:\d\d:\d\d" & vbTab & "second$", CStr(f.lstFeedback.Items(0)))
-        End Using
+        Node.Feedback("first")
+        Node.Feedback("second")
+        Assert.Matches("^\d\d:\d\d:\d\d" & vbTab & "second$", CStr(Node.lstFeedback.Items(0)))
+        Assert.EndsWith(vbTab & "first", CStr(Node.lstFeedback.Items(1)))
     End Sub
 
 End Class

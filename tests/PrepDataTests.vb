@@ -25,10 +25,8 @@ Public Class PrepDataTests
         Stage("Staging", "READ", "GUARD", DBNull.Value)
         Stage("StagingExtended", "READ", "GUARD", 501, "9")
 
-        Using f As New fNode
-            f.Show()
-            Assert.True(NodeTests.Pump(Function() DatabaseTests.Sql("SELECT LastData FROM Timing") IsNot DBNull.Value))
-        End Using
+        NodeTests.Node.Show()
+        Assert.True(NodeTests.Pump(Function() DatabaseTests.Sql("SELECT LastData FROM Timing") IsNot DBNull.Value))
 
         Dim idAsset As Object = DatabaseTests.Sql("SELECT IDAsset FROM Assets")
         Dim idTag As Object = DatabaseTests.Sql("SELECT IDTag FROM SiteTags")

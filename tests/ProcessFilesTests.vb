@@ -19,10 +19,8 @@ Public Class ProcessFilesTests
         MySettings.Default("SqlConnectionString") = DatabaseTests.Server.Replace("Provider=SQLOLEDB.1;", "")
         MySettings.Default("DataFolder") = importFolder
 
-        Using f As New fNode
-            f.Show()
-            Assert.True(NodeTests.Pump(Function() Directory.GetFiles(importFolder).Length = 0 AndAlso DatabaseTests.Sql("SELECT LastData FROM Timing") IsNot DBNull.Value))
-        End Using
+        NodeTests.Node.Show()
+        Assert.True(NodeTests.Pump(Function() Directory.GetFiles(importFolder).Length = 0 AndAlso DatabaseTests.Sql("SELECT LastData FROM Timing") IsNot DBNull.Value))
 
         Assert.True(File.Exists(Path.Combine(root, "Imported", "data.xlsx")))
         Assert.True(File.Exists(Path.Combine(root, "Imported", "extended.xlsx")))
