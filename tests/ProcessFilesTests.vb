@@ -19,8 +19,14 @@ Public Class ProcessFilesTests
         MySettings.Default("SqlConnectionString") = DatabaseTests.Server.Replace("Provider=SQLOLEDB.1;", "")
         MySettings.Default("DataFolder") = importFolder
 
-        NodeTests.Node.Show()
-        Assert.True(NodeTests.Pump(Function() Directory.GetFiles(importFolder).Length = 0 AndAlso DatabaseTests.Sql("SELECT LastData FROM Timing") IsNot DBNull.Value))
+        'A workbook that another program holds open waits
+        Dim held As String = Path.Combine(importFolder, "held.xlsx")
+        File.Copy(Path.Combine(importFolder, "data.xlsx"), held)
+        Using File.Open(held, FileMode.Open, FileAccess.Read, FileShare.Read)
+            NodeTests.Node.Show()
+            Assert.True(NodeTests.Pump(Function() Directory.GetFiles(importFolder).Length = 1 AndAlso DatabaseTests.Sql("SELECT LastData FROM Timing") IsNot DBNull.Value))
+        End Using
+        Assert.True(File.Exists(held))
 
         Assert.True(File.Exists(Path.Combine(root, "Imported", "data.xlsx")))
         Assert.True(File.Exists(Path.Combine(root, "Imported", "extended.xlsx")))
