@@ -1,9 +1,11 @@
+Imports System.IO
 Imports WelleRia.My
 
 Public Class PrepDataTests
 
     Public Sub New()
         MySettings.Default("ConnectionString") = DatabaseTests.Server
+        MySettings.Default("DataFolder") = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         DatabaseTests.EmptyTables()
     End Sub
 
