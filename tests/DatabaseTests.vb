@@ -4,7 +4,8 @@ Imports WelleRia.My
 Public Class DatabaseTests
 
     'The SQL Server stand-in that tests/run starts
-    Friend Const Server As String = "Provider=SQLOLEDB.1;Data Source=127.0.0.1,14331;Initial Catalog=ActiveCloud;User ID=sa;Password=node"
+    Friend Const SqlClientServer As String = "Data Source=127.0.0.1,14331;Initial Catalog=ActiveCloud;User ID=sa;Password=node"
+    Friend Const Server As String = "Provider=SQLOLEDB.1;" & SqlClientServer
 
     Public Sub New()
         MySettings.Default("ConnectionString") = Server
@@ -12,7 +13,7 @@ Public Class DatabaseTests
 
     'Runs SQL on the stand-in over SqlClient, its values as parameters @p0, @p1, ...
     Friend Shared Function Sql(text As String, ParamArray values() As Object) As Object
-        Using c As New SqlConnection(Server.Replace("Provider=SQLOLEDB.1;", "")), cmd As New SqlCommand(text, c)
+        Using c As New SqlConnection(SqlClientServer), cmd As New SqlCommand(text, c)
             c.Open()
             For i As Integer = 0 To values.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, values(i))

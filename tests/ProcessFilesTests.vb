@@ -16,7 +16,7 @@ Public Class ProcessFilesTests
             File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", book), Path.Combine(importFolder, book))
         Next
         MySettings.Default("ConnectionString") = DatabaseTests.Server
-        MySettings.Default("SqlConnectionString") = DatabaseTests.Server.Replace("Provider=SQLOLEDB.1;", "")
+        MySettings.Default("SqlConnectionString") = DatabaseTests.SqlClientServer
         MySettings.Default("DataFolder") = importFolder
 
         'A workbook that another program holds open waits
