@@ -8,7 +8,7 @@ Module FunctionBAS
     Public IDPerson As Double = 2
 
     Public conSQL As Connection = New ADODB.ConnectionClass()
-    Public ConnectionString As String = "Provider=SQLOLEDB.1;Password=<password>;Persist Security Info=True;User ID=sa;Initial Catalog=ActiveCloud;Data Source=203.0.113.10\NEXUS"
+    Public ConnectionString As String = My.Settings.ConnectionString
 
 #Region "SQL Code"
 
@@ -292,6 +292,7 @@ Module FunctionBAS
             rs.Close()
 
         Catch ex As Exception
+            Debug.Print(ex.Message)
         End Try
 
 
@@ -477,6 +478,7 @@ Module FunctionBAS
 
                 If rs.EOF = True Then
                     ExecuteCommand("Insert Into " & TableName & " (" & FieldName & ") Values ('" & Criteria & "')")
+                    rs.Close()
                     rs = RecordsetCreator(SQL)
                 End If
 
