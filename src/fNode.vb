@@ -254,6 +254,7 @@ Public Class fNode
                 End
 
             Catch ex As Exception
+                Feedback(ex.Message)
 
             End Try
 
@@ -341,7 +342,7 @@ Public Class fNode
                             ExecuteCommand("Insert Into Assets (IDSite, IDAssetType, IDModel, Asset, Serial, ID) Values (" & IDSite & ", 10011, 10007, '" & CleanString(DeviceName, False, False, False) & "', '" & CleanString(DeviceSerialNumber, False, False, False) & "', '" & CleanString(DeviceID, False, False, False) & "')")
                             Dim IDAsset As Double = RetrieveValue("Assets", "ID", "IDAsset", DeviceID)
                             If IDAsset = 0 Then IDAsset = -1
-                            ExecuteCommand("Update Staging SET IDAsset = " & IDAsset & " WHERE [Site name] = '" & CleanString(SiteName, False, False, False) & "' AND IDAsset = 0")
+                            ExecuteCommand("Update Staging SET IDAsset = " & IDAsset & " WHERE [Site name] = '" & CleanString(SiteName, False, False, False) & "' AND (IDAsset = 0 OR IDAsset = -1)")
 
                         End If
 
@@ -664,6 +665,7 @@ Insert Into RouteScheduling(DayName, Start, IDAsset, IDRoute) Values ('SUN', '05
 
                                         Catch ex As Exception
                                             Debug.Print(ex.Message)
+                                            Import = False
                                         End Try
 
                                     End Using
@@ -675,10 +677,12 @@ Insert Into RouteScheduling(DayName, Start, IDAsset, IDRoute) Values ('SUN', '05
 
                                     Try
 
-                                        If File.Exists(Path.Replace("Imports", "Imported")) Then
-                                            File.Delete(Path.Replace("Imports", "Imported"))
+                                        If Import Then
+                                            If File.Exists(Path.Replace("Imports", "Imported")) Then
+                                                File.Delete(Path.Replace("Imports", "Imported"))
+                                            End If
+                                            File.Move(Path, Path.Replace("Imports", "Imported"))
                                         End If
-                                        File.Move(Path, Path.Replace("Imports", "Imported"))
                                     Catch ex As Exception
 
                                     End Try

@@ -12,7 +12,7 @@ Public Class ProcessFilesTests
         For Each folder As String In {importFolder, Path.Combine(root, "Imported"), Path.Combine(root, "Broken")}
             Directory.CreateDirectory(folder)
         Next
-        For Each book As String In {"data.xlsx", "extended.xlsx", "other.xlsx"}
+        For Each book As String In {"data.xlsx", "extended.xlsx", "other.xlsx", "baddate.xlsx"}
             File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", book), Path.Combine(importFolder, book))
         Next
         MySettings.Default("ConnectionString") = DatabaseTests.Server
@@ -24,9 +24,11 @@ Public Class ProcessFilesTests
         File.Copy(Path.Combine(importFolder, "data.xlsx"), held)
         Using File.Open(held, FileMode.Open, FileAccess.Read, FileShare.Read)
             NodeTests.Node.Show()
-            Assert.True(NodeTests.Pump(Function() Directory.GetFiles(importFolder).Length = 1 AndAlso DatabaseTests.Sql("SELECT LastData FROM Timing") IsNot DBNull.Value))
+            Assert.True(NodeTests.Pump(Function() Directory.GetFiles(importFolder).Length = 2 AndAlso DatabaseTests.Sql("SELECT LastData FROM Timing") IsNot DBNull.Value))
         End Using
         Assert.True(File.Exists(held))
+        'A workbook whose rows the bulk copy refuses stays too
+        Assert.True(File.Exists(Path.Combine(importFolder, "baddate.xlsx")))
 
         Assert.True(File.Exists(Path.Combine(root, "Imported", "data.xlsx")))
         Assert.True(File.Exists(Path.Combine(root, "Imported", "extended.xlsx")))
