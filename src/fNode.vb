@@ -955,11 +955,11 @@ Insert Into RouteScheduling(DayName, Start, IDAsset, IDRoute) Values ('SUN', '05
                 Do Until rSchedules.EOF
 
                     Dim IDImport As Double = rSchedules.Fields("IDImport").Value
-                    Dim Extent As String = rSchedules.Fields("Asset").Value
+                    Dim Asset As String = rSchedules.Fields("Asset").Value
                     Dim Client As String = rSchedules.Fields("Client").Value
 
                     Dim IDClient As Double = RetrieveValue("Clients", "Client", "IDClient", Client)
-                    Dim IDAsset As Double = RetrieveValue("Assets", "Asset", "IDAsset", Extent)
+                    Dim IDAsset As Double = RetrieveValue("Assets", "Asset", "IDAsset", Asset)
 
                     ExecuteCommand("Update ImportSchedules SET IDAsset = " & IDAsset & ", IDClient = " & IDClient & " WHERE IDImport = " & IDImport)
 
