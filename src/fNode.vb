@@ -61,7 +61,7 @@ Public Class fNode
 
         Debug.Print(Format(Now, "HH:mm:ss") & Chr(9) & "Data prep started")
 
-        Dim bBroke As Boolean = False
+        Dim bNewData As Boolean = False
 
         '*****************MAJOR BLOCK OF STAGING ARCHIVE***********
 
@@ -134,7 +134,7 @@ Public Class fNode
 
             If RecordCount > 0 Then
 
-                bBroke = True
+                bNewData = True
 
                 'Register the execution of the logic
                 ExecuteCommand("Update Timing SET LastBatch = GETDATE()")
@@ -246,7 +246,7 @@ Public Class fNode
         Debug.Print(Format(Now, "HH:mm:ss") & Chr(9) & "Data prep ended")
 
         'Do we need to start processing data?
-        If bBroke Then
+        If bNewData Then
 
             Try
 
