@@ -465,7 +465,7 @@ Public Class fNode
             End If
 
 
-            If IDRoute > 0 Then                   'Run3 the update for the missing schedule
+            If IDRoute > 0 Then                   'Run the update for the missing schedule
 
                 Dim sSQL As String = "Delete FROM RouteScheduling WHERE IDAsset = <asset>;
 Insert Into RouteScheduling(DayName, Start, IDAsset, IDRoute) Values ('MON', '19:00', <asset>, <route>);
