@@ -19,7 +19,7 @@ Public Class fNode
     Private WithEvents tCycle As New Timer
     Dim xlsApp As EXCEL.Application
     Dim xlsWorkBook As EXCEL.Workbook
-    Dim xlsWorkSheet As EXCEL.Worksheet = New EXCEL.Worksheet
+    Dim xlsWorkSheet As EXCEL.Worksheet
 
     Private Sub fNode_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
